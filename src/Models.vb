@@ -37,6 +37,36 @@ Public Class AlbumDetail
     Public Property Uri As String
     Public Property Tracks As New List(Of TrackItem)
 End Class
+Public Class AlbumItem
+    Public Property Id As String
+    Public Property Name As String
+    Public Property Artist As String
+    Public Property Uri As String
+    Public Property ImageUrl As String
+    Public Property ReleaseDate As String
+    Public Property TotalTracks As Integer
+    ''' <summary>
+    ''' Search results show only the year, as AlbumView does: "1997-05-21" gives "1997"; a blank
+    ''' or shorter date is shown unchanged.
+    ''' </summary>
+    Public ReadOnly Property Year As String
+        Get
+            If String.IsNullOrWhiteSpace(ReleaseDate) OrElse ReleaseDate.Length < 4 Then Return ReleaseDate
+            Return ReleaseDate.Substring(0, 4)
+        End Get
+    End Property
+End Class
+
+Public Class PodcastItem
+    Public Property Id As String
+    Public Property Uri As String
+    Public Property Name As String
+    Public Property Description As String
+    Public Property Publisher As String
+    Public Property ImageUrl As String
+    Public Property TotalEpisodes As Integer
+End Class
+
 Public Class CurrentlyPlaying
     Public Property Title As String
     Public Property Artist As String
