@@ -18,12 +18,19 @@ Module SpotifyApi
     ''' </summary>
     Private ReadOnly Client As New HttpClient()
 
+    ''' <summary>
+    ''' Read once, from SPOTIFY_API_URL when it is set, so the app can be pointed at a stand-in
+    ''' server; every request address is built from it.
+    ''' </summary>
+    Private ReadOnly ApiBaseUrl As String =
+        If(Environment.GetEnvironmentVariable("SPOTIFY_API_URL"), "https://api.spotify.com/v1")
+
     Public Async Function GetSavedPodcastsAsync() As Task(Of List(Of PodcastItem))
         Dim podcasts As New List(Of PodcastItem)
 
         ' A single request is made and "next" is not read, so the list holds only this page, at
         ' most 50 shows.
-        Dim nextUrl As String = "https://api.spotify.com/v1/me/shows?limit=50"
+        Dim nextUrl As String = ApiBaseUrl & "/me/shows?limit=50"
 
         Using req As New HttpRequestMessage(HttpMethod.Get, nextUrl)
             req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)
@@ -139,7 +146,7 @@ Module SpotifyApi
 
         ' The device id is escaped because it goes into the query string.
         Dim url As String =
-        "https://api.spotify.com/v1/me/player/play?device_id=" &
+        ApiBaseUrl & "/me/player/play?device_id=" &
         Uri.EscapeDataString(SpotifyPlayer.DeviceId)
 
         ' The episode goes in a one-element "uris" array, and no context or offset is sent.
@@ -176,7 +183,7 @@ Module SpotifyApi
 
         ' market=from_token asks the service to use the market of the account behind the token.
         Dim url As String =
-        "https://api.spotify.com/v1/shows/" &
+        ApiBaseUrl & "/shows/" &
         Uri.EscapeDataString(podcastId) &
         "?market=from_token"
 
@@ -255,7 +262,7 @@ Module SpotifyApi
         Dim episodes As New List(Of EpisodeItem)
 
         Dim nextUrl As String =
-        "https://api.spotify.com/v1/shows/" &
+        ApiBaseUrl & "/shows/" &
         Uri.EscapeDataString(podcastId) &
         "/episodes?market=from_token&limit=50"
 
@@ -397,7 +404,7 @@ Module SpotifyApi
 
         Dim playlists As New List(Of PlaylistItem)
 
-        Dim nextUrl As String = "https://api.spotify.com/v1/me/playlists?limit=50"
+        Dim nextUrl As String = ApiBaseUrl & "/me/playlists?limit=50"
 
         Do While Not String.IsNullOrWhiteSpace(nextUrl)
 
@@ -516,7 +523,7 @@ Module SpotifyApi
             Throw New ArgumentException("Il nome della playlist è obbligatorio.")
         End If
 
-        Dim url As String = "https://api.spotify.com/v1/me/playlists"
+        Dim url As String = ApiBaseUrl & "/me/playlists"
 
         ' The anonymous type's property names are serialized as written, so they must stay
         ' lowercase to match the request fields. [public] is bracketed because Public is a Visual
@@ -595,7 +602,7 @@ Module SpotifyApi
         ' This sets the header on the shared client. It stays there after the call and goes out
         ' with later requests on Client that do not set their own Authorization.
         Client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)
-        Dim url As String = "https://api.spotify.com/v1/search?q=" & Uri.EscapeDataString(query) & "&type=track&limit=20"
+        Dim url As String = ApiBaseUrl & "/search?q=" & Uri.EscapeDataString(query) & "&type=track&limit=20"
         Dim resp As HttpResponseMessage = Await Client.GetAsync(url)
         Dim json As String = Await resp.Content.ReadAsStringAsync()
         ' The body is read before the status check so that it can go into the error message.
@@ -635,7 +642,7 @@ Module SpotifyApi
             httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)
             Dim body As String = JsonSerializer.Serialize(New With {.uris = New String() {trackUri}})
             Dim content As New StringContent(body, Encoding.UTF8, "application/json")
-            Dim url As String = "https://api.spotify.com/v1/me/player/play?device_id=" & Uri.EscapeDataString(SpotifyPlayer.DeviceId)
+            Dim url As String = ApiBaseUrl & "/me/player/play?device_id=" & Uri.EscapeDataString(SpotifyPlayer.DeviceId)
             Dim resp As HttpResponseMessage = Await httpClient.PutAsync(url, content)
             If Not resp.IsSuccessStatusCode Then
                 Dim error_details As String = Await resp.Content.ReadAsStringAsync()
@@ -649,7 +656,7 @@ Module SpotifyApi
         If String.IsNullOrWhiteSpace(SpotifyAuth.AccessToken) Then Return Nothing
         Using httpClient As New HttpClient()
             httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)
-            Dim response As HttpResponseMessage = Await httpClient.GetAsync("https://api.spotify.com/v1/me/player/currently-playing")
+            Dim response As HttpResponseMessage = Await httpClient.GetAsync(ApiBaseUrl & "/me/player/currently-playing")
             ' A 204 reply means nothing is playing and carries an empty body. It still counts as
             ' success, so without this check JsonDocument.Parse would throw on the empty string.
             If response.StatusCode = HttpStatusCode.NoContent Then Return Nothing
@@ -692,7 +699,7 @@ Module SpotifyApi
         If String.IsNullOrWhiteSpace(SpotifyAuth.AccessToken) Then Throw New Exception("Access token non disponibile.")
         Using httpClient As New HttpClient()
             httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)
-            Dim url As String = "https://api.spotify.com/v1/search?q=" & Uri.EscapeDataString(query) & "&type=album&limit=20"
+            Dim url As String = ApiBaseUrl & "/search?q=" & Uri.EscapeDataString(query) & "&type=album&limit=20"
             Dim response As HttpResponseMessage = Await httpClient.GetAsync(url)
             Dim json As String = Await response.Content.ReadAsStringAsync()
             If Not response.IsSuccessStatusCode Then Throw New Exception("Errore Spotify: " & response.StatusCode & " - " & json)
@@ -730,7 +737,7 @@ Module SpotifyApi
         If String.IsNullOrWhiteSpace(SpotifyAuth.AccessToken) Then Throw New Exception("Access token non disponibile.")
         Using httpClient As New HttpClient()
             httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)
-            Dim url As String = "https://api.spotify.com/v1/albums/" & Uri.EscapeDataString(albumId)
+            Dim url As String = ApiBaseUrl & "/albums/" & Uri.EscapeDataString(albumId)
             Dim response As HttpResponseMessage = Await httpClient.GetAsync(url)
             Dim json As String = Await response.Content.ReadAsStringAsync()
             If Not response.IsSuccessStatusCode Then Throw New Exception("Errore Spotify: " & response.StatusCode & " - " & json)
@@ -794,7 +801,7 @@ Module SpotifyApi
             .position_ms = 0
         })
             Dim content As New StringContent(body, Encoding.UTF8, "application/json")
-            Dim url As String = "https://api.spotify.com/v1/me/player/play?device_id=" & Uri.EscapeDataString(SpotifyPlayer.DeviceId)
+            Dim url As String = ApiBaseUrl & "/me/player/play?device_id=" & Uri.EscapeDataString(SpotifyPlayer.DeviceId)
             Dim resp As HttpResponseMessage = Await httpClient.PutAsync(url, content)
             If Not resp.IsSuccessStatusCode Then
                 Dim errorDetails As String = Await resp.Content.ReadAsStringAsync()
@@ -810,7 +817,7 @@ Module SpotifyApi
         End If
 
         Dim url As String =
-        "https://api.spotify.com/v1/playlists/" &
+        ApiBaseUrl & "/playlists/" &
         Uri.EscapeDataString(playlistId)
 
         Using req As New HttpRequestMessage(HttpMethod.Get, url)
@@ -994,7 +1001,7 @@ Module SpotifyApi
 
         Dim encodedQuery As String = Uri.EscapeDataString(query)
         ' At most 30 shows are requested, against 20 for tracks and albums.
-        Dim searchUrl As String = "https://api.spotify.com/v1/search?q=" & encodedQuery & "&type=show&limit=30"
+        Dim searchUrl As String = ApiBaseUrl & "/search?q=" & encodedQuery & "&type=show&limit=30"
 
         Using req As New HttpRequestMessage(HttpMethod.Get, searchUrl)
             req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)

@@ -9,6 +9,13 @@ Module SpotifyAuth
     Private Const Scopes As String =
         "user-read-private user-read-email user-read-currently-playing user-read-playback-state user-modify-playback-state user-library-read playlist-read-private playlist-modify-private playlist-modify-public streaming"
 
+    ''' <summary>
+    ''' Read once, from SPOTIFY_ACCOUNTS_URL when it is set, so sign-in can be pointed at a stand-in
+    ''' server.
+    ''' </summary>
+    Private ReadOnly AccountsBaseUrl As String =
+        If(Environment.GetEnvironmentVariable("SPOTIFY_ACCOUNTS_URL"), "https://accounts.spotify.com")
+
     Public AccessToken As String = ""
     Public RefreshToken As String = ""
 
@@ -50,7 +57,7 @@ Module SpotifyAuth
                 {"grant_type", "refresh_token"},
                 {"refresh_token", storedRefreshToken}
             }
-            Dim response = Await http.PostAsync("https://accounts.spotify.com/api/token", New FormUrlEncodedContent(postData))
+            Dim response = Await http.PostAsync(AccountsBaseUrl & "/api/token", New FormUrlEncodedContent(postData))
             If Not response.IsSuccessStatusCode Then Return False
 
             Dim json = Await response.Content.ReadAsStringAsync()
@@ -82,7 +89,7 @@ Module SpotifyAuth
         ' as redirect_uri.
         Const redirectUri = "http://127.0.0.1:8888/callback/"
         Dim callbackUrl =
-            "https://accounts.spotify.com/authorize" +
+            AccountsBaseUrl + "/authorize" +
             "?client_id=" + Uri.EscapeDataString("YOUR_SPOTIFY_CLIENT_ID") +
             "&response_type=code" +
             "&redirect_uri=" + Uri.EscapeDataString(redirectUri) +
@@ -171,7 +178,7 @@ Module SpotifyAuth
                 {"code_verifier", verifier}
             })
 
-            Dim response = Await http.PostAsync("https://accounts.spotify.com/api/token", postData)
+            Dim response = Await http.PostAsync(AccountsBaseUrl & "/api/token", postData)
             Dim json = Await response.Content.ReadAsStringAsync()
 
             If Not response.IsSuccessStatusCode Then Return False
