@@ -365,6 +365,7 @@ Public Class MainWindow
         MainContent.Content = _searchView
         ShowPlayer()
         UpdateSidebarActivePage(SidebarSearchButton)
+        Await LoadSidebarPlaylistsAsync()
         ' The first call binds the player to the WebView. Later calls pass the current access
         ' token to the running player.
         If Not _playerInitialized Then
@@ -393,6 +394,18 @@ Public Class MainWindow
         UpdateSidebarActivePage(SidebarPodcastsButton)
         Await Dispatcher.InvokeAsync(Sub() _podcastsView.FocusSearch(), DispatcherPriority.Input)
     End Sub
+
+    ''' <summary>
+    ''' Fills the sidebar with the user's playlists. A failure leaves the list empty, as
+    ''' LoadCurrentlyPlayingAsync leaves the player bar on its own failure.
+    ''' </summary>
+    Private Async Function LoadSidebarPlaylistsAsync() As Task
+        Try
+            SidebarPlaylistsList.ItemsSource = Await SpotifyApi.GetMyPlaylistsAsync()
+        Catch
+            SidebarPlaylistsList.ItemsSource = Nothing
+        End Try
+    End Function
 
     Private Async Function LoadCurrentlyPlayingAsync() As Task
         Try

@@ -626,7 +626,8 @@ Module SpotifyApi
                 .Artist = String.Join(", ", artists),
                 .AlbumName = album.GetProperty("name").GetString(),
                 .Uri = item.GetProperty("uri").GetString(),
-                .ImageUrl = imageUrl
+                .ImageUrl = imageUrl,
+                .DurationMs = item.GetProperty("duration_ms").GetInt64()
             })
             Next
         End Using

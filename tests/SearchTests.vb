@@ -17,6 +17,11 @@ Public Class SearchTests
         Assert.Equal("Marta Lune, I Vespri", luceDiSera.Artist)
         Assert.Equal("Insieme", luceDiSera.AlbumName)
         Assert.Equal("spotify:track:tr-luce-di-sera", luceDiSera.Uri)
+        Assert.Equal(233000, luceDiSera.DurationMs)
+        Assert.Equal("3:53", luceDiSera.Duration)
+        Assert.Equal("Luce di sera, di Marta Lune, I Vespri", luceDiSera.TrackDisplayText)
+        ' Minutes run on past an hour, as the player bar shows them.
+        Assert.Equal("75:30", (Await SpotifyApi.SearchTracksAsync("partenza")).Single().Duration)
 
         Dim albums = Await SpotifyApi.SearchAlbumsAsync("vespri")
         Assert.Equal({"Campane", "Insieme"}, albums.Select(Function(a) a.Name).OrderBy(Function(n) n))
