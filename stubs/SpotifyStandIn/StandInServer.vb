@@ -159,11 +159,11 @@ Public Class StandInServer
         Dim segments = path.Substring(4).Split("/"c).Select(Function(s) Uri.UnescapeDataString(s)).ToArray()
         Select Case method & " " & path.Substring(3)
             Case "GET /search" : Return (200, Search(request))
-            Case "GET /me/playlists" : Return (200, Page(account.Playlists.Select(Function(p) PlaylistJson(p, False)), request, 20))
+            Case "GET /me/playlists" : Return (200, Page(account.Playlists.Select(Function(p) PlaylistJson(p, False)), request))
             Case "POST /me/playlists" : Return (201, CreatePlaylist(account, JsonNode.Parse(requestText)))
             Case "GET /me/shows"
                 Dim saved = _shows.Values.Where(Function(s) s("saved").GetValue(Of Boolean)())
-                Return (200, Page(saved.Select(Function(s) New JsonObject From {{"show", ShowJson(s)}}), request, 20))
+                Return (200, Page(saved.Select(Function(s) New JsonObject From {{"show", ShowJson(s)}}), request))
             Case "PUT /me/player/play"
                 Play(account, request.QueryString("device_id"), JsonNode.Parse(If(requestText = "", "{}", requestText)))
                 Return (204, Nothing)
@@ -177,7 +177,7 @@ Public Class StandInServer
         If method = "GET" AndAlso segments.Length = 2 AndAlso segments(0) = "shows" Then Return (200, ShowJson(Find(_shows, segments(1))))
         If method = "GET" AndAlso segments.Length = 3 AndAlso segments(0) = "shows" AndAlso segments(2) = "episodes" Then
             Dim episodes = Find(_shows, segments(1))("episodes").AsArray()
-            Return (200, Page(episodes.Select(Function(e) EpisodeJson(e)), request, 20))
+            Return (200, Page(episodes.Select(Function(e) EpisodeJson(e)), request))
         End If
         Throw WebApiError(404, "Service not found")
     End Function
@@ -258,13 +258,13 @@ Public Class StandInServer
         Select Case request.QueryString("type")
             Case "track"
                 Dim found = _tracks.Keys.Where(Function(id) matches(Text(_tracks(id), "name")) OrElse ArtistNames(_trackAlbums(id)).Any(matches))
-                Return New JsonObject From {{"tracks", Page(found.Select(Function(id) TrackJson(id, True)), request, 20)}}
+                Return New JsonObject From {{"tracks", Page(found.Select(Function(id) TrackJson(id, True)), request)}}
             Case "album"
                 Dim found = _albums.Values.Where(Function(a) matches(Text(a, "name")) OrElse ArtistNames(a).Any(matches))
-                Return New JsonObject From {{"albums", Page(found.Select(Function(a) AlbumJson(a, False)), request, 20)}}
+                Return New JsonObject From {{"albums", Page(found.Select(Function(a) AlbumJson(a, False)), request)}}
             Case "show"
                 Dim found = _shows.Values.Where(Function(s) matches(Text(s, "name")) OrElse matches(Text(s, "publisher")))
-                Return New JsonObject From {{"shows", Page(found.Select(Function(s) ShowJson(s)), request, 20)}}
+                Return New JsonObject From {{"shows", Page(found.Select(Function(s) ShowJson(s)), request)}}
         End Select
         Throw WebApiError(400, "Unsupported search type")
     End Function
@@ -388,7 +388,7 @@ Public Class StandInServer
             {"release_date", Text(album, "release_date")},
             {"total_tracks", trackIds.Count}
         }
-        If withTracks Then reply("tracks") = WholePage(trackIds.Select(Function(t) TrackJson(t, False)))
+        If withTracks Then reply("tracks") = Page(trackIds.Select(Function(t) TrackJson(t, False)))
         Return reply
     End Function
 
@@ -397,7 +397,7 @@ Public Class StandInServer
         Dim trackIds = playlist("tracks").AsArray().Select(Function(t) t.GetValue(Of String)()).ToList()
         Dim tracks As New JsonObject From {{"total", trackIds.Count}}
         If withTracks Then
-            tracks = WholePage(trackIds.Select(Function(t) New JsonObject From {{"track", TrackJson(t, True)}}))
+            tracks = Page(trackIds.Select(Function(t) New JsonObject From {{"track", TrackJson(t, True)}}))
         End If
         Return New JsonObject From {
             {"id", id},
@@ -440,18 +440,23 @@ Public Class StandInServer
     End Function
 
     ''' <summary>
-    ''' One page of a list, as limit and offset ask (limit 1 to 50). "next" is this request's own
-    ''' absolute address with the following offset, and null on the last page.
+    ''' One page of a list, as the request's limit and offset ask (limit 1 to 50, 20 when not
+    ''' given). "next" is the request's own absolute address with the following offset, and null
+    ''' on the last page. Without a request, as for the tracks embedded in an album or playlist
+    ''' reply, the page holds the whole list.
     ''' </summary>
-    Private Function Page(items As IEnumerable(Of JsonObject), request As HttpListenerRequest, defaultLimit As Integer) As JsonObject
-        Dim limit, offset As Integer
-        If Not Integer.TryParse(If(request.QueryString("limit"), defaultLimit.ToString()), limit) OrElse limit < 1 OrElse limit > 50 Then
-            Throw WebApiError(400, "Invalid limit")
-        End If
-        If Not Integer.TryParse(If(request.QueryString("offset"), "0"), offset) OrElse offset < 0 Then
-            Throw WebApiError(400, "Invalid offset")
-        End If
+    Private Function Page(items As IEnumerable(Of JsonObject), Optional request As HttpListenerRequest = Nothing) As JsonObject
         Dim all = items.ToList()
+        Dim limit = Math.Max(all.Count, 1)
+        Dim offset = 0
+        If request IsNot Nothing Then
+            If Not Integer.TryParse(If(request.QueryString("limit"), "20"), limit) OrElse limit < 1 OrElse limit > 50 Then
+                Throw WebApiError(400, "Invalid limit")
+            End If
+            If Not Integer.TryParse(If(request.QueryString("offset"), "0"), offset) OrElse offset < 0 Then
+                Throw WebApiError(400, "Invalid offset")
+            End If
+        End If
         Dim nextUrl As String = Nothing
         If offset + limit < all.Count Then
             Dim query = HttpUtility.ParseQueryString(request.Url.Query)
@@ -464,20 +469,6 @@ Public Class StandInServer
             {"offset", offset},
             {"total", all.Count},
             {"next", nextUrl}
-        }
-    End Function
-
-    ''' <summary>
-    ''' The tracks embedded in an album or playlist reply: all of them, on one page.
-    ''' </summary>
-    Private Function WholePage(items As IEnumerable(Of JsonObject)) As JsonObject
-        Dim all = items.ToArray()
-        Return New JsonObject From {
-            {"items", New JsonArray(all)},
-            {"limit", Math.Max(all.Length, 1)},
-            {"offset", 0},
-            {"total", all.Length},
-            {"next", Nothing}
         }
     End Function
 
