@@ -296,7 +296,6 @@ Public Class MainWindow
     End Sub
 
     Private Sub CheckForUpdates()
-        Me.Close()
         Try
             Dim updaterPath As String = "C:\Program Files (x86)\QuadeBex\eSpotify\eSpotifyUpdate.exe"
             If Not System.IO.File.Exists(updaterPath) Then
@@ -309,6 +308,9 @@ Public Class MainWindow
             .UseShellExecute = True
         }
             Process.Start(startInfo)
+            ' The app closes only once the updater has started, so a missing or failed updater
+            ' leaves it open.
+            Me.Close()
         Catch ex As Exception
             MessageBox.Show(ex.ToString(), "Errore updater")
         End Try
@@ -610,13 +612,25 @@ Public Class MainWindow
             End If
         ElseIf Not TypeOf Keyboard.FocusedElement Is TextBox AndAlso e.Key = Key.Space AndAlso Keyboard.Modifiers = ModifierKeys.None Then
             e.Handled = True
-            Await PlayPauseAsync()
+            Try
+                Await PlayPauseAsync()
+            Catch ex As Exception
+                MessageBox.Show(ex.Message, "EasySpotify")
+            End Try
         ElseIf Not TypeOf Keyboard.FocusedElement Is TextBox AndAlso e.Key = Key.Right AndAlso Keyboard.Modifiers = ModifierKeys.Control Then
             e.Handled = True
-            Await SpotifyPlayer.NextAsync()
+            Try
+                Await SpotifyPlayer.NextAsync()
+            Catch ex As Exception
+                MessageBox.Show(ex.Message, "EasySpotify")
+            End Try
         ElseIf Not TypeOf Keyboard.FocusedElement Is TextBox AndAlso e.Key = Key.Left AndAlso Keyboard.Modifiers = ModifierKeys.Control Then
             e.Handled = True
-            Await SpotifyPlayer.PreviousAsync()
+            Try
+                Await SpotifyPlayer.PreviousAsync()
+            Catch ex As Exception
+                MessageBox.Show(ex.Message, "EasySpotify")
+            End Try
         ElseIf Not TypeOf Keyboard.FocusedElement Is TextBox AndAlso e.Key = Key.Up AndAlso Keyboard.Modifiers = ModifierKeys.Control Then
             e.Handled = True
             VolumeSlider.Value = Math.Min(VolumeSlider.Maximum, VolumeSlider.Value + 5)

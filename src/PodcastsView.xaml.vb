@@ -157,8 +157,12 @@ Partial Public Class PodcastsView
     End Sub
 
     Private Async Sub SearchButton_Click(sender As Object, e As RoutedEventArgs)
-        Dim results = Await SpotifyApi.SearchPodcastsAsync(SearchBox.Text.Trim())
-        PodcastsList.ItemsSource = results
+        Try
+            Dim results = Await SpotifyApi.SearchPodcastsAsync(SearchBox.Text.Trim())
+            PodcastsList.ItemsSource = results
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, "EasySpotify", MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
     End Sub
 
     Private Async Sub PodcastsView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded

@@ -90,7 +90,7 @@ Public Module SpeechManager
             File.WriteAllText(SettingsFile, json)
 
         Catch ex As Exception
-
+            MessageBox.Show("Impossibile salvare le impostazioni della voce." & Environment.NewLine & Environment.NewLine & ex.Message, "EasySpotify", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
 
     End Sub

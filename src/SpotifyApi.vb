@@ -603,10 +603,12 @@ Module SpotifyApi
         ' with later requests on Client that do not set their own Authorization.
         Client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)
         Dim url As String = ApiBaseUrl & "/search?q=" & Uri.EscapeDataString(query) & "&type=track&limit=20"
-        Dim resp As HttpResponseMessage = Await Client.GetAsync(url)
-        Dim json As String = Await resp.Content.ReadAsStringAsync()
-        ' The body is read before the status check so that it can go into the error message.
-        If Not resp.IsSuccessStatusCode Then Throw New Exception("Errore Spotify: " & resp.StatusCode & " - " & json)
+        Dim json As String
+        Using resp As HttpResponseMessage = Await Client.GetAsync(url)
+            json = Await resp.Content.ReadAsStringAsync()
+            ' The body is read before the status check so that it can go into the error message.
+            If Not resp.IsSuccessStatusCode Then Throw New Exception("Errore Spotify: " & resp.StatusCode & " - " & json)
+        End Using
         Using doc = JsonDocument.Parse(json)
             ' Every field here is read with GetProperty. One missing field in any result throws
             ' KeyNotFoundException, and the whole search fails with no partial list.

@@ -129,8 +129,12 @@ Module SpotifyAuth
                 Process.Start(New ProcessStartInfo(callbackUrl) With {.UseShellExecute = True})
 
                 ' Only the first request to the callback address is handled. Later ones go
-                ' unanswered once the listener stops.
-                Dim context = Await listener.GetContextAsync()
+                ' unanswered once the listener stops. Without a callback within five minutes, as
+                ' when the browser tab is closed, the login fails and the port is released for a
+                ' retry.
+                Dim contextTask = listener.GetContextAsync()
+                If Await Task.WhenAny(contextTask, Task.Delay(TimeSpan.FromMinutes(5))) IsNot contextTask Then Return False
+                Dim context = Await contextTask
                 Dim code = context.Request.QueryString("code")
                 Dim returnedState = context.Request.QueryString("state")
 
