@@ -324,14 +324,14 @@ Public Module SpeechManager
     ''' </summary>
     Private Async Function SpeakWithSynthesizerAsync(synthesizer As SpeechSynthesizer, text As String) As Task
         Dim completion As New TaskCompletionSource(Of Boolean)()
-        Dim completedPrompt As Prompt = Nothing
+        Dim spokenPrompt As Prompt = Nothing
         Dim handler As EventHandler(Of SpeakCompletedEventArgs) = Nothing
         handler =
                 Sub(sender, e)
                     ' Until SpeakAsync returns the prompt, any completion ends the wait. After
                     ' that, only this text's prompt does, so a completion for a cancelled earlier
                     ' prompt is ignored.
-                    If completedPrompt Is Nothing OrElse e.Prompt Is completedPrompt Then
+                    If spokenPrompt Is Nothing OrElse e.Prompt Is spokenPrompt Then
                         RemoveHandler synthesizer.SpeakCompleted, handler
                         completion.TrySetResult(True)
                     End If
@@ -341,7 +341,7 @@ Public Module SpeechManager
         AddHandler synthesizer.SpeakCompleted, handler
 
         Try
-            completedPrompt = synthesizer.SpeakAsync(text)
+            spokenPrompt = synthesizer.SpeakAsync(text)
             Await completion.Task
         Catch ex As Exception
             ' Detach on failure, or the handler would stay on the shared synthesizer and react to

@@ -30,9 +30,9 @@ Module SpotifyApi
 
         ' A single request is made and "next" is not read, so the list holds only this page, at
         ' most 50 shows.
-        Dim nextUrl As String = ApiBaseUrl & "/me/shows?limit=50"
+        Dim url As String = ApiBaseUrl & "/me/shows?limit=50"
 
-        Using req As New HttpRequestMessage(HttpMethod.Get, nextUrl)
+        Using req As New HttpRequestMessage(HttpMethod.Get, url)
             req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", SpotifyAuth.AccessToken)
 
             Using resp = Await Client.SendAsync(req)
@@ -648,8 +648,8 @@ Module SpotifyApi
             Dim url As String = ApiBaseUrl & "/me/player/play?device_id=" & Uri.EscapeDataString(SpotifyPlayer.DeviceId)
             Dim resp As HttpResponseMessage = Await httpClient.PutAsync(url, content)
             If Not resp.IsSuccessStatusCode Then
-                Dim error_details As String = Await resp.Content.ReadAsStringAsync()
-                Throw New Exception("Impossibile avviare il brano." & Environment.NewLine & "Spotify: " & resp.StatusCode & Environment.NewLine & error_details)
+                Dim errorDetails As String = Await resp.Content.ReadAsStringAsync()
+                Throw New Exception("Impossibile avviare il brano." & Environment.NewLine & "Spotify: " & resp.StatusCode & Environment.NewLine & errorDetails)
             End If
         End Using
     End Function

@@ -88,7 +88,7 @@ Module SpotifyAuth
         ' HttpListener prefixes must end with "/". The exchange must send this exact string again
         ' as redirect_uri.
         Const redirectUri = "http://127.0.0.1:8888/callback/"
-        Dim callbackUrl =
+        Dim authorizeUrl =
             AccountsBaseUrl + "/authorize" +
             "?client_id=" + Uri.EscapeDataString("YOUR_SPOTIFY_CLIENT_ID") +
             "&response_type=code" +
@@ -126,7 +126,7 @@ Module SpotifyAuth
             End Try
 
             Try
-                Process.Start(New ProcessStartInfo(callbackUrl) With {.UseShellExecute = True})
+                Process.Start(New ProcessStartInfo(authorizeUrl) With {.UseShellExecute = True})
 
                 ' Only the first request to the callback address is handled. Later ones go
                 ' unanswered once the listener stops. Without a callback within five minutes, as
