@@ -152,8 +152,7 @@ Public Class PlaylistsView
 
         Try
             ResultsTitle.Text = "Le tue playlist"
-            Dim result As List(Of PlaylistItem) = Await SpotifyApi.GetMyPlaylistsAsync()
-            _playlists = result
+            _playlists = Await SpotifyApi.GetMyPlaylistsAsync()
 
             ' List(Of T) raises no change notifications. Clearing ItemsSource first makes the
             ' ListBox rebuild its items even when it is given the same instance.

@@ -179,9 +179,8 @@ Partial Public Class PodcastsView
         _loading = True
 
         Try
-            Dim items = Await SpotifyApi.GetSavedPodcastsAsync()
             ' Only saved podcasts go into _podcasts. Search results replace ItemsSource alone.
-            _podcasts = items
+            _podcasts = Await SpotifyApi.GetSavedPodcastsAsync()
             PodcastsList.ItemsSource = _podcasts
             If _podcasts.Count > 0 Then
                 PodcastsList.SelectedIndex = 0

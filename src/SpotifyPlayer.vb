@@ -10,8 +10,6 @@ Imports Microsoft.Web.WebView2.Wpf
 ''' </summary>
 Friend Module SpotifyPlayer
     Private PlayerWebView As WebView2
-    Private _initializing As Boolean = False
-    Private _initialized As Boolean = False
 
     ''' <summary>
     ''' Empty until the page sends a "ready" message.
