@@ -298,7 +298,7 @@ Public Class MainWindow
     Private Sub CheckForUpdates()
         Try
             Dim updaterPath As String = "C:\Program Files (x86)\QuadeBex\eSpotify\eSpotifyUpdate.exe"
-            If Not System.IO.File.Exists(updaterPath) Then
+            If Not File.Exists(updaterPath) Then
                 MessageBox.Show("Updater non trovato:" & vbCrLf & updaterPath)
                 Return
             End If

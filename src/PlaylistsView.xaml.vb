@@ -131,7 +131,7 @@ Public Class PlaylistsView
 
     End Sub
 
-    Private Async Sub PlaylistsView_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Async Sub PlaylistsView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
         ' Loaded fires each time the view re-enters the tree. A cached list only gets its focus
         ' restored, while an empty one is fetched again.

@@ -29,14 +29,14 @@ Partial Public Class PodcastDetailView
         End If
     End Sub
 
-    Private Sub BackButton_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub BackButton_Click(sender As Object, e As RoutedEventArgs)
         Dim mainWindow As MainWindow = TryCast(Application.Current.MainWindow, MainWindow)
         If mainWindow IsNot Nothing Then
             mainWindow.ShowPodcastsView()
         End If
     End Sub
 
-    Private Async Sub PodcastDetailView_Loaded(sender As Object, e As Windows.RoutedEventArgs)
+    Private Async Sub PodcastDetailView_Loaded(sender As Object, e As RoutedEventArgs)
         Await LoadPodcastAsync()
     End Sub
 

@@ -32,7 +32,7 @@ Module SpotifyAuth
     ''' the authorize URL.
     ''' </summary>
     Private Function GenerateCodeChallenge(verifier As String) As String
-        Dim bytes = System.Text.Encoding.UTF8.GetBytes(verifier)
+        Dim bytes = Encoding.UTF8.GetBytes(verifier)
         Dim hash = System.Security.Cryptography.SHA256.HashData(bytes)
         Return Base64UrlEncode(hash)
     End Function
